@@ -1697,8 +1697,6 @@ errhandler:
                               , ("") _
                                                                        , printer, ("") _
                                                                        , ("") _
-                                                                       , _
-                                                                       ("") _
                                                                        )
                 If strRetCode <> "OK" Then
                     dayincaidan = strRetCode
@@ -1919,8 +1917,6 @@ errhandler:
                                , ("") _
                                      , filter(prrfnbr), ("") _
                                      , ("") _
-                                     , _
-                        ("") _
                         )
                 If strtest <> "OK" Then
                     fasong = strtest
@@ -1958,8 +1954,6 @@ errhandler:
                                , ("") _
                                      , (prrfnbr), ("") _
                                      , ("") _
-                                     , _
-                        ("") _
                         )
 
                 If strtest <> "OK" Then
