@@ -1661,7 +1661,7 @@ errhandler:
             jcccbda = Trim(dr(0).Item("dfcccbda"))
             jcbddy = Trim(dr(0).Item("dfcbddy"))
         Else
-            dayincaidan = "请先到基础数据管理系统定义催菜单的打印类型!"
+            dayincaidan = "请先到基础数据管理系统定义菜单的打印类型!"
             Exit Function
 
         End If
