@@ -1,14 +1,20 @@
-/* Stand-in ODBC driver: Debian's MariaDB ODBC driver (libmaodbc.so) with two changes.
-   That driver refuses "SET NAMES", which the service sends before every statement, and it
+/* Stand-in ODBC driver: Debian's MariaDB ODBC driver (libmaodbc.so) with three changes.
+   That driver refuses "SET NAMES", which the service sends before every statement, it
    reads its error texts as UTF-8, so that a text in another character set (the server's
-   error about a Chinese value, say) is lost. This library links libmaodbc.so and defines
-   only SQLExecDirectW, where "set names X" runs as the three settings that SET NAMES makes,
-   and SQLGetDiagRecW, which reads the error text in X. Any other statement, and every other
-   ODBC function (found through the link), is libmaodbc.so's own. */
+   error about a Chinese value, say) is lost, and it garbles or refuses a Unicode parameter
+   in such a character set (李四 in gb2312: "Memory allocation error"). This library links
+   libmaodbc.so and defines only SQLExecDirectW, where "set names X" runs as the three
+   settings that SET NAMES makes, SQLGetDiagRecW, which reads the error text in X,
+   SQLBindParameter, which converts a Unicode input parameter into X itself and binds it as
+   text in X, and SQLFreeHandle, which frees those converted parameters with their statement.
+   Any other statement, and every other ODBC function (found through the link), is
+   libmaodbc.so's own. */
 #define _GNU_SOURCE
 #include <dlfcn.h>
 #include <iconv.h>
+#include <pthread.h>
 #include <stdio.h>
+#include <stdlib.h>
 #include <string.h>
 #include <strings.h>
 #include <sql.h>
@@ -97,4 +103,93 @@ SQLRETURN SQL_API SQLGetDiagRecW(SQLSMALLINT type, SQLHANDLE handle, SQLSMALLINT
         message[i] = 0;
     }
     return count < size ? result : SQL_SUCCESS_WITH_INFO;
+}
+
+typedef SQLRETURN (*bind_parameter)(SQLHSTMT, SQLUSMALLINT, SQLSMALLINT, SQLSMALLINT, SQLSMALLINT, SQLULEN,
+                                    SQLSMALLINT, SQLPOINTER, SQLLEN, SQLLEN *);
+typedef SQLRETURN (*free_handle)(SQLSMALLINT, SQLHANDLE);
+
+/* the parameters that SQLBindParameter converted, bound until their statement is freed or the parameter is bound anew */
+struct converted {
+    SQLHSTMT statement;
+    SQLUSMALLINT number;
+    SQLLEN length;
+    struct converted *next;
+    char text[];
+};
+static struct converted *converted;
+static pthread_mutex_t converted_lock = PTHREAD_MUTEX_INITIALIZER;
+
+/* frees the converted parameter number of statement, or all of its parameters where number is 0 */
+static void forget(SQLHSTMT statement, SQLUSMALLINT number)
+{
+    struct converted **p, *gone;
+
+    pthread_mutex_lock(&converted_lock);
+    for (p = &converted; *p;)
+        if ((*p)->statement == statement && (!number || (*p)->number == number)) {
+            gone = *p;
+            *p = gone->next;
+            free(gone);
+        } else
+            p = &(*p)->next;
+    pthread_mutex_unlock(&converted_lock);
+}
+
+SQLRETURN SQL_API SQLBindParameter(SQLHSTMT statement, SQLUSMALLINT number, SQLSMALLINT io, SQLSMALLINT c_type,
+                                   SQLSMALLINT sql_type, SQLULEN size, SQLSMALLINT digits, SQLPOINTER value,
+                                   SQLLEN buffer, SQLLEN *indicator)
+{
+    static bind_parameter driver;
+    struct converted *p;
+    SQLLEN length;
+    char *in = value, *out;
+    size_t left, room;
+    iconv_t convert;
+
+    if (!driver)
+        driver = (bind_parameter)dlsym(RTLD_NEXT, "SQLBindParameter");
+    forget(statement, number);
+    if (c_type != SQL_C_WCHAR || io != SQL_PARAM_INPUT || !charset[0] || !value || !indicator
+        || (*indicator < 0 && *indicator != SQL_NTS))
+        return driver(statement, number, io, c_type, sql_type, size, digits, value, buffer, indicator);
+    length = *indicator;
+    if (length == SQL_NTS)
+        for (length = 0; ((SQLWCHAR *)value)[length / sizeof(SQLWCHAR)]; length += sizeof(SQLWCHAR));
+    /* four bytes a UTF-16 unit is room enough in any character set */
+    room = (size_t)length * 2 + 1;
+    p = malloc(sizeof *p + room);
+    convert = iconv_open(charset, *(unsigned short *)"\1" == 1 ? "UTF-16LE" : "UTF-16BE");
+    if (!p || convert == (iconv_t)-1) {
+        free(p);
+        return driver(statement, number, io, c_type, sql_type, size, digits, value, buffer, indicator);
+    }
+    out = p->text;
+    left = (size_t)length;
+    if (iconv(convert, &in, &left, &out, &room) == (size_t)-1) {
+        iconv_close(convert);
+        free(p);
+        return driver(statement, number, io, c_type, sql_type, size, digits, value, buffer, indicator);
+    }
+    iconv_close(convert);
+    p->statement = statement;
+    p->number = number;
+    p->length = out - p->text;
+    *out = 0;
+    pthread_mutex_lock(&converted_lock);
+    p->next = converted;
+    converted = p;
+    pthread_mutex_unlock(&converted_lock);
+    return driver(statement, number, io, SQL_C_CHAR, sql_type, size, digits, p->text, p->length + 1, &p->length);
+}
+
+SQLRETURN SQL_API SQLFreeHandle(SQLSMALLINT type, SQLHANDLE handle)
+{
+    static free_handle driver;
+
+    if (!driver)
+        driver = (free_handle)dlsym(RTLD_NEXT, "SQLFreeHandle");
+    if (type == SQL_HANDLE_STMT)
+        forget(handle, 0);
+    return driver(type, handle);
 }
