@@ -26,6 +26,7 @@ Public Class Service
         cm.CommandText = "set names gb2312"
         cm.ExecuteNonQuery()
         cm.CommandText = strSQL
+        bind(cm)
         dr = cm.ExecuteReader()
         dr.Close()
         cn.Close()
@@ -61,6 +62,7 @@ errhandler:
         cm.CommandText = "set names gb2312"
         cm.ExecuteNonQuery()
         cm.CommandText = strSQL
+        bind(cm)
         dr = cm.ExecuteReader()
         For i = 0 To dr.FieldCount - 1
             dc = New DataColumn
@@ -104,6 +106,7 @@ errhandler:
 
 
         cm.CommandText = strSQL
+        bind(cm)
         cm.ExecuteNonQuery()
         cn.Close()
         excute = "OK"
@@ -151,6 +154,7 @@ errhandler:
         cm.CommandText = "set names gb2312"
         cm.ExecuteNonQuery()
         cm.CommandText = strSQL
+        bind(cm)
         dr = cm.ExecuteReader()
         For i = 0 To dr.FieldCount - 1
             dc = New DataColumn
@@ -183,7 +187,7 @@ errhandler:
         Dim i As Long
         Dim strsql As String
         Dim strtemp As String
-        strsql = "select rtnbr from brinotia_udrrrelation where usnbr='" & userid & "' and rtnbr is not null"
+        strsql = params("select rtnbr from brinotia_udrrrelation where usnbr=? and rtnbr is not null", userid)
         strtemp = excuterecordset(strsql)
         If strtemp <> "OK" Then
             ishaveright = False
@@ -198,7 +202,7 @@ errhandler:
             End If
         Next
 
-        strsql = "select rlnbr from brinotia_udrrrelation where usnbr='" & userid & "' and rlnbr is not null"
+        strsql = params("select rlnbr from brinotia_udrrrelation where usnbr=? and rlnbr is not null", userid)
         strtemp = excuterecordset(strsql)
         If strtemp <> "OK" Then
             ishaveright = False
@@ -301,8 +305,8 @@ errhandler:
         Dim strsql As String
         Dim strtemp As String
 
-        strsql = "insert into brinotia_dayinduilie(ddrfnbr,ddtype,ddperson,ddzhangdanid,dddesc,ddtime,ddprintname,ddprnbr,ddxnbr,ddto) values ('" & rfnbr & "','" & danjutype & "','" & person & "','" & _
-             zhangdanid & "','" & content & "','" & Format$(Now, "yyyy-MM-dd HH:mm:ss") & "','" & ddprintname & "','" & ddprnbr & "','" & ddxnbr & "','" & ddto & "')"
+        strsql = params("insert into brinotia_dayinduilie(ddrfnbr,ddtype,ddperson,ddzhangdanid,dddesc,ddtime,ddprintname,ddprnbr,ddxnbr,ddto) values (?,?,?,?,?,?,?,?,?,?)", rfnbr, danjutype, person, _
+             zhangdanid, content, Format$(Now, "yyyy-MM-dd HH:mm:ss"), ddprintname, ddprnbr, ddxnbr, ddto)
         strtemp = excute(strsql)
         If strtemp <> "OK" Then
             print_danju = strtemp
@@ -329,7 +333,7 @@ errhandler:
 
 
         getMaxRfnum = strPrefix
-        strSql = "select  max(" & strPKField & ") from " & strTable & " where " & strPKField & " like '" & strPrefix & "%'"
+        strSql = params("select  max(" & strPKField & ") from " & strTable & " where " & strPKField & " like ?", strPrefix & "%")
         strRetCode = excuterecordset(strSql)
         If strRetCode <> "OK" Then
             getMaxRfnum = strRetCode
@@ -448,6 +452,59 @@ errhandler:
         guolv = newstr
     End Function
 
+    Private sqlvalues As New Dictionary(Of String, Object())
+
+    Protected Function params(ByVal strsql As String, ByVal ParamArray values() As Object) As String
+        '为语句记下它各个?的值，excute、excuterecordset、getrecordset和getrecordset_t执行这条语句时依次绑定上去
+        '值是id数组（ids的结果）时，它的?展开成每个id一个?
+        Dim parts() As String
+        Dim list As New List(Of Object)
+        Dim marks As String
+        Dim value As Object
+        Dim i As Long
+        parts = Split(strsql, "?")
+        strsql = parts(0)
+        For i = 1 To parts.GetUpperBound(0)
+            If TypeOf values(i - 1) Is String() Then
+                marks = ""
+                For Each value In values(i - 1)
+                    marks = marks & ",?"
+                    list.Add(value)
+                Next
+                strsql = strsql & Mid(marks, 2) & parts(i)
+            Else
+                list.Add(values(i - 1))
+                strsql = strsql & "?" & parts(i)
+            End If
+        Next
+        sqlvalues(strsql) = list.ToArray()
+        params = strsql
+    End Function
+
+    Protected Sub bind(ByVal cm As OdbcCommand)
+        '把params为这条语句记下的值依次绑定到它的?上
+        Dim value As Object
+        If sqlvalues.ContainsKey(cm.CommandText) Then
+            For Each value In sqlvalues(cm.CommandText)
+                cm.Parameters.AddWithValue("", value)
+            Next
+        End If
+    End Sub
+
+    Protected Function ids(ByVal list As String) As String()
+        '把'UD0001001','UD0001002'这样的id列表拆成各个id
+        Dim items() As String
+        Dim i As Long
+        items = Split(list, ",")
+        For i = 0 To items.GetUpperBound(0)
+            items(i) = Trim(items(i))
+            If Len(items(i)) > 1 And Left(items(i), 1) = "'" And Right(items(i), 1) = "'" Then
+                items(i) = Mid(items(i), 2, Len(items(i)) - 2)
+            End If
+        Next
+        ids = items
+    End Function
+
     <WebMethod()> _
         Public Function daincai(ByVal zhangdanid As String, ByVal spid As String, ByVal spname As String, ByVal spmany As String, ByVal spunit As String, ByVal userid As String, ByVal username As String) As String
         Dim strtemp As String
@@ -459,7 +516,7 @@ errhandler:
         Dim dr() As DataRow
         Dim j As Long
 
-        strsql = "select spprice from brinotia_sp where sprfnbr='" & spid & "'"
+        strsql = params("select spprice from brinotia_sp where sprfnbr=?", spid)
         strtest = excuterecordset(strsql)
         If strtest <> "OK" Then
             daincai = strtest
@@ -473,17 +530,17 @@ errhandler:
         End If
 
 
-        strsql = "insert into brinotia_detail(derfnbr,deudnbr,despnbr,despname,dekouwei,dezuofa,dejiajia,demany,deprice,dejine,deunit,dechuda,dezhjine,deqcflag,dezkl,decdflag,deczyid,deczyname,depdahcflag)values('" & rfnbr & "','" & zhangdanid & "','" & _
-            spid & "','" & spname & "','','',0," & spmany & "," & spprice & "," & spprice * CDbl(spmany) & _
-            ",'" & spunit & "','未打印'," & spprice * CDbl(spmany) & _
-            ",'叫起',100,'未存','','','未划')"
+        strsql = params("insert into brinotia_detail(derfnbr,deudnbr,despnbr,despname,dekouwei,dezuofa,dejiajia,demany,deprice,dejine,deunit,dechuda,dezhjine,deqcflag,dezkl,decdflag,deczyid,deczyname,depdahcflag)values(?,?," & _
+            "?,?,'','',0,?,?,?" & _
+            ",?,'未打印',?" & _
+            ",'叫起',100,'未存','','','未划')", rfnbr, zhangdanid, spid, spname, spmany, spprice, spprice * CDbl(spmany), spunit, spprice * CDbl(spmany))
         strtest = excute(strsql)
         If strtest <> "OK" Then
             daincai = strtest
             Exit Function
         End If
 
-        strsql = "select sprfnbr,spname_cn,spunit,spprice,tcmany from brinotia_sp,brinotia_tcmx where sprfnbr=tcmxnbr and tcspnbr='" & spid & "' order by tcrfnbr"
+        strsql = params("select sprfnbr,spname_cn,spunit,spprice,tcmany from brinotia_sp,brinotia_tcmx where sprfnbr=tcmxnbr and tcspnbr=? order by tcrfnbr", spid)
         strtest = excuterecordset(strsql)
         If strtest <> "OK" Then
             daincai = strtest
@@ -492,11 +549,12 @@ errhandler:
         dr = getrecordset1(strsql)
         For j = 0 To dr.GetUpperBound(0)
             rfnbr = getMaxRfnum("brinotia_detail", "derfnbr", zhangdanid, 3)
-            strsql = "insert into brinotia_detail(derfnbr,deudnbr,despnbr,despname,dekouwei,dezuofa,dejiajia,demany,deprice,dejine,deunit,dechuda,dezhjine,deqcflag,dezkl,decdflag,deczyid,deczyname,depdahcflag)values('" & _
-                filter(rfnbr) & "','" & filter(zhangdanid) & "','" & filter(dr(j).Item("sprfnbr")) & "','" & filter(dr(j).Item("spname_cn")) & "','','',0," & _
-                dr(j).Item("tcmany") & "," & dr(j).Item("spprice") & "," & _
-                dr(j).Item("spprice") * dr(j).Item("tcmany") & ",'" & filter(dr(j).Item("spunit")) & "','未打印'," & _
-                dr(j).Item("spprice") * dr(j).Item("tcmany") & ",'叫起',100,'未存','" & userid & "','" & username & "','未划')"
+            strsql = params("insert into brinotia_detail(derfnbr,deudnbr,despnbr,despname,dekouwei,dezuofa,dejiajia,demany,deprice,dejine,deunit,dechuda,dezhjine,deqcflag,dezkl,decdflag,deczyid,deczyname,depdahcflag)values(" & _
+                "?,?,?,?,'','',0," & _
+                "?,?," & _
+                "?,?,'未打印'," & _
+                "?,'叫起',100,'未存',?,?,'未划')", rfnbr, zhangdanid, dr(j).Item("sprfnbr"), dr(j).Item("spname_cn"), dr(j).Item("tcmany"), dr(j).Item("spprice"), _
+                dr(j).Item("spprice") * dr(j).Item("tcmany"), dr(j).Item("spunit"), dr(j).Item("spprice") * dr(j).Item("tcmany"), userid, username)
             strtemp = excute(strsql)
             If strtemp <> "OK" Then
                 daincai = strtemp
@@ -511,7 +569,7 @@ errhandler:
         Dim ds As DataSet
         ds = New DataSet
         Dim strsql As String
-        strsql = "select udrfnbr,udwaiter,udnumber,uddesc,udysjine,udzhjine,udzkl,udday,uddcczy from brinotia_dingdan where  udrfnbr='" & zhangdanid & "'"
+        strsql = params("select udrfnbr,udwaiter,udnumber,uddesc,udysjine,udzhjine,udzkl,udday,uddcczy from brinotia_dingdan where  udrfnbr=?", zhangdanid)
         ds.Tables.Add(getrecordset_t(strsql))
 
         strsql = "select derfnbr, despnbr,despname,deunit,deprice,demany,dezhjine,deqcflag,dejine,dekouwei,dezuofa,dejiajia,dechuda,decdflag,dezsnbr,depdahcflag,dezkl,demany2,deunit2,deczyname from brinotia_detail where deudnbr='" & filter(zhangdanid) & "' and deutnbr is null order by derfnbr"
@@ -528,7 +586,7 @@ errhandler:
         On Error GoTo errhandler
         Dim strSql As String
         Dim strRetCode As String
-        strSql = "update brinotia_dingdan set udnumber=" & udnumber & ", udwaiter='" & filter(udwaiter) & "',uddesc='" & filter(uddesc) & "',udflag='存单' where udrfnbr='" & zhangdanid & "'"
+        strSql = params("update brinotia_dingdan set udnumber=?, udwaiter=?,uddesc=?,udflag='存单' where udrfnbr=?", udnumber, udwaiter, uddesc, zhangdanid)
         strRetCode = excute(strSql)
         If strRetCode <> "OK" Then
             baocunzhangdan = strRetCode
@@ -590,7 +648,7 @@ errhandler:
             Exit Function
         End If
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & taiid & "')"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 cuicai = strRetCode
@@ -602,7 +660,7 @@ errhandler:
 
 
         If jcbddy = "是" Then
-            strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ")"
+            strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?)", zhangdanid, ids(dddesc1))
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 cuicai = strRetCode
@@ -615,8 +673,8 @@ errhandler:
             Next
             If Len(dybddy) > 0 Then
                 dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                strRetCode = print_danju(("催菜单"), username, filter(zhangdanid), filter(dybddy), ("") _
-                        , filter(printer), "", "")
+                strRetCode = print_danju(("催菜单"), username, zhangdanid, dybddy, ("") _
+                        , printer, "", "")
                 If strRetCode <> "OK" Then
                     cuicai = strRetCode
                     Exit Function
@@ -625,7 +683,7 @@ errhandler:
         End If
 
         If jchuda = "是" Then
-            strSql = "select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in(" & dddesc1 & "))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))"
+            strSql = params("select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and derfnbr in(?))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))", zhangdanid, ids(dddesc1), taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 cuicai = strRetCode
@@ -634,7 +692,7 @@ errhandler:
             dr = getrecordset1(strSql)
 
             For i = 0 To dr.GetUpperBound(0)
-                strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ") and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr='" & filter(dr(i).Item("fkrfnbr")) & "'))"
+                strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?) and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr=?))", zhangdanid, ids(dddesc1), dr(i).Item("fkrfnbr"))
                 strRetCode = excuterecordset(strSql)
                 If strRetCode <> "OK" Then
                     cuicai = strRetCode
@@ -647,8 +705,8 @@ errhandler:
                 Next
                 If Len(dybddy) > 0 Then
                     dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                    strRetCode = print_danju(filter("催菜单"), username, filter(zhangdanid), filter(dybddy), _
-                                          "", filter(dr(i).Item("fkprnbr")), filter(dr(i).Item("fkrfnbr")), filter(dr(i).Item("fkname")))
+                    strRetCode = print_danju("催菜单", username, zhangdanid, dybddy, _
+                                          "", dr(i).Item("fkprnbr"), dr(i).Item("fkrfnbr"), dr(i).Item("fkname"))
                     If strRetCode <> "OK" Then
                         cuicai = strRetCode
                         Exit Function
@@ -658,7 +716,7 @@ errhandler:
         End If
 
         If jcccbda = "是" Then
-            strSql = "select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & "))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))))"
+            strSql = params("select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and derfnbr in (?))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))))", zhangdanid, ids(dddesc1), taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 cuicai = strRetCode
@@ -666,7 +724,7 @@ errhandler:
             End If
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
-                strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ") and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr in(select ckfknbr from brinotia_ckrelation where ckccbnbr='" & filter(dr(i).Item("ccbrfnbr")) & "')))"
+                strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?) and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr in(select ckfknbr from brinotia_ckrelation where ckccbnbr=?)))", zhangdanid, ids(dddesc1), dr(i).Item("ccbrfnbr"))
                 strRetCode = excuterecordset(strSql)
                 If strRetCode <> "OK" Then
                     cuicai = strRetCode
@@ -679,8 +737,8 @@ errhandler:
                 Next
                 If Len(dybddy) > 0 Then
                     dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                    strRetCode = print_danju(filter("催菜单"), username, filter(zhangdanid), filter(dybddy), _
-                                           "", filter(dr(i).Item("ccbprnbr")), filter(dr(i).Item("ccbrfnbr")), filter(dr(i).Item("ccbname")))
+                    strRetCode = print_danju("催菜单", username, zhangdanid, dybddy, _
+                                           "", dr(i).Item("ccbprnbr"), dr(i).Item("ccbrfnbr"), dr(i).Item("ccbname"))
                     If strRetCode <> "OK" Then
                         cuicai = strRetCode
                         Exit Function
@@ -743,7 +801,7 @@ errhandler:
             Exit Function
         End If
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & taiid & "')"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 chongsongchu = strRetCode
@@ -755,7 +813,7 @@ errhandler:
 
 
         If jcbddy = "是" Then
-            strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ")"
+            strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?)", zhangdanid, ids(dddesc1))
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 chongsongchu = strRetCode
@@ -768,8 +826,8 @@ errhandler:
             Next
             If Len(dybddy) > 0 Then
                 dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                strRetCode = print_danju(("重送厨"), username, filter(zhangdanid), filter(dybddy), _
-                                    "", filter(printer), "", "")
+                strRetCode = print_danju(("重送厨"), username, zhangdanid, dybddy, _
+                                    "", printer, "", "")
 
 
                 If strRetCode <> "OK" Then
@@ -780,7 +838,7 @@ errhandler:
         End If
 
         If jchuda = "是" Then
-            strSql = "select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in(" & dddesc1 & "))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))"
+            strSql = params("select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and derfnbr in(?))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))", zhangdanid, ids(dddesc1), taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 chongsongchu = strRetCode
@@ -790,7 +848,7 @@ errhandler:
 
             For i = 0 To dr.GetUpperBound(0)
 
-                strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ") and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr='" & filter(dr(i).Item("fkrfnbr")) & "'))"
+                strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?) and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr=?))", zhangdanid, ids(dddesc1), dr(i).Item("fkrfnbr"))
                 strRetCode = excuterecordset(strSql)
                 If strRetCode <> "OK" Then
                     chongsongchu = strRetCode
@@ -803,8 +861,8 @@ errhandler:
                 Next
                 If Len(dybddy) > 0 Then
                     dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                    strRetCode = print_danju(filter("重送厨"), username, filter(zhangdanid), filter(dybddy), _
-                                          "", filter(dr(i).Item("fkprnbr")), filter(dr(i).Item("fkrfnbr")), filter(dr(i).Item("fkname")))
+                    strRetCode = print_danju("重送厨", username, zhangdanid, dybddy, _
+                                          "", dr(i).Item("fkprnbr"), dr(i).Item("fkrfnbr"), dr(i).Item("fkname"))
                     If strRetCode <> "OK" Then
                         chongsongchu = strRetCode
                         Exit Function
@@ -814,7 +872,7 @@ errhandler:
         End If
 
         If jcccbda = "是" Then
-            strSql = "select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & "))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))))"
+            strSql = params("select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and derfnbr in (?))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))))", zhangdanid, ids(dddesc1), taiid)
 
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
@@ -824,7 +882,7 @@ errhandler:
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
 
-                strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ") and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr in(select ckfknbr from brinotia_ckrelation where ckccbnbr='" & filter(dr(i).Item("ccbrfnbr")) & "')))"
+                strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?) and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr in(select ckfknbr from brinotia_ckrelation where ckccbnbr=?)))", zhangdanid, ids(dddesc1), dr(i).Item("ccbrfnbr"))
                 strRetCode = excuterecordset(strSql)
                 If strRetCode <> "OK" Then
                     chongsongchu = strRetCode
@@ -837,8 +895,8 @@ errhandler:
                 Next
                 If Len(dybddy) > 0 Then
                     dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                    strRetCode = print_danju(filter("重送厨"), username, filter(zhangdanid), filter(dybddy), _
-                                           "", filter(dr(i).Item("ccbprnbr")), filter(dr(i).Item("ccbrfnbr")), filter(dr(i).Item("ccbname")))
+                    strRetCode = print_danju("重送厨", username, zhangdanid, dybddy, _
+                                           "", dr(i).Item("ccbprnbr"), dr(i).Item("ccbrfnbr"), dr(i).Item("ccbname"))
                     If strRetCode <> "OK" Then
                         chongsongchu = strRetCode
                         Exit Function
@@ -846,7 +904,7 @@ errhandler:
                 End If
             Next
         End If
-        strSql = "update brinotia_detail set dechuda='已打印' where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ")"
+        strSql = params("update brinotia_detail set dechuda='已打印' where deudnbr=? and derfnbr in (?)", zhangdanid, ids(dddesc1))
         strRetCode = excute(strSql)
         If strRetCode <> "OK" Then
             chongsongchu = strRetCode
@@ -906,7 +964,7 @@ errhandler:
 
         End If
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & taiid & "')"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 quxiao = strRetCode
@@ -919,7 +977,7 @@ errhandler:
 
 
         If jcbddy = "是" Then
-            strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and dechuda='未打印' and deutnbr is not null"
+            strSql = params("select derfnbr from brinotia_detail where deudnbr=? and dechuda='未打印' and deutnbr is not null", zhangdanid)
 
 
             strRetCode = excuterecordset(strSql)
@@ -934,8 +992,8 @@ errhandler:
             Next
             If Len(dybddy) > 0 Then
                 dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                strRetCode = print_danju(("取消菜单"), username, filter(zhangdanid), filter(dybddy), _
-                                    "", filter(printer), "", "")
+                strRetCode = print_danju(("取消菜单"), username, zhangdanid, dybddy, _
+                                    "", printer, "", "")
 
 
                 If strRetCode <> "OK" Then
@@ -946,7 +1004,7 @@ errhandler:
         End If
 
         If jchuda = "是" Then
-            strSql = "select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and dechuda='未打印' and deutnbr is not null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))"
+            strSql = params("select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and dechuda='未打印' and deutnbr is not null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))", zhangdanid, taiid)
 
 
             strRetCode = excuterecordset(strSql)
@@ -958,7 +1016,7 @@ errhandler:
 
             For i = 0 To dr.GetUpperBound(0)
 
-                strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and dechuda='未打印' and deutnbr is not null and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr='" & filter(dr(i).Item("fkrfnbr")) & "'))"
+                strSql = params("select derfnbr from brinotia_detail where deudnbr=? and dechuda='未打印' and deutnbr is not null and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr=?))", zhangdanid, dr(i).Item("fkrfnbr"))
 
                 strRetCode = excuterecordset(strSql)
                 If strRetCode <> "OK" Then
@@ -972,8 +1030,8 @@ errhandler:
                 Next
                 If Len(dybddy) > 0 Then
                     dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                    strRetCode = print_danju(filter("取消菜单"), username, filter(zhangdanid), filter(dybddy), _
-                                          "", filter(dr(i).Item("fkprnbr")), filter(dr(i).Item("fkrfnbr")), filter(dr(i).Item("fkname")))
+                    strRetCode = print_danju("取消菜单", username, zhangdanid, dybddy, _
+                                          "", dr(i).Item("fkprnbr"), dr(i).Item("fkrfnbr"), dr(i).Item("fkname"))
                     If strRetCode <> "OK" Then
                         quxiao = strRetCode
                         Exit Function
@@ -983,7 +1041,7 @@ errhandler:
         End If
 
         If jcccbda = "是" Then
-            strSql = "select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and dechuda='未打印' and deutnbr is not null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))))"
+            strSql = params("select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and dechuda='未打印' and deutnbr is not null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))))", zhangdanid, taiid)
 
 
             strRetCode = excuterecordset(strSql)
@@ -994,7 +1052,7 @@ errhandler:
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
 
-                strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and dechuda='未打印' and deutnbr is not null and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr in(select ckfknbr from brinotia_ckrelation where ckccbnbr='" & filter(dr(i).Item("ccbrfnbr")) & "')))"
+                strSql = params("select derfnbr from brinotia_detail where deudnbr=? and dechuda='未打印' and deutnbr is not null and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr in(select ckfknbr from brinotia_ckrelation where ckccbnbr=?)))", zhangdanid, dr(i).Item("ccbrfnbr"))
                 strRetCode = excuterecordset(strSql)
                 If strRetCode <> "OK" Then
                     quxiao = strRetCode
@@ -1007,8 +1065,8 @@ errhandler:
                 Next
                 If Len(dybddy) > 0 Then
                     dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                    strRetCode = print_danju(filter("取消菜单"), username, filter(zhangdanid), filter(dybddy), _
-                                           "", filter(dr(i).Item("ccbprnbr")), filter(dr(i).Item("ccbrfnbr")), filter(dr(i).Item("ccbname")))
+                    strRetCode = print_danju("取消菜单", username, zhangdanid, dybddy, _
+                                           "", dr(i).Item("ccbprnbr"), dr(i).Item("ccbrfnbr"), dr(i).Item("ccbname"))
                     If strRetCode <> "OK" Then
                         quxiao = strRetCode
                         Exit Function
@@ -1016,7 +1074,7 @@ errhandler:
                 End If
             Next
         End If
-        strSql = "update brinotia_detail set dechuda='已打印' where deudnbr='" & zhangdanid & "' and dechuda='未打印' and deutnbr is not null "
+        strSql = params("update brinotia_detail set dechuda='已打印' where deudnbr=? and dechuda='未打印' and deutnbr is not null ", zhangdanid)
         strRetCode = excute(strSql)
         If strRetCode <> "OK" Then
             quxiao = strRetCode
@@ -1078,7 +1136,7 @@ errhandler:
             Exit Function
         End If
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & taiid & "')"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 jiaoqi = strRetCode
@@ -1091,7 +1149,7 @@ errhandler:
 
 
         If jcbddy = "是" Then
-            strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ")"
+            strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?)", zhangdanid, ids(dddesc1))
 
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
@@ -1105,8 +1163,8 @@ errhandler:
             Next
             If Len(dybddy) > 0 Then
                 dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                strRetCode = print_danju(("叫起单"), username, filter(zhangdanid), filter(dybddy), _
-                                    "", filter(printer), "", "")
+                strRetCode = print_danju(("叫起单"), username, zhangdanid, dybddy, _
+                                    "", printer, "", "")
 
 
                 If strRetCode <> "OK" Then
@@ -1117,7 +1175,7 @@ errhandler:
         End If
 
         If jchuda = "是" Then
-            strSql = "select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in(" & dddesc1 & "))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))"
+            strSql = params("select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and derfnbr in(?))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))", zhangdanid, ids(dddesc1), taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 jiaoqi = strRetCode
@@ -1127,7 +1185,7 @@ errhandler:
 
             For i = 0 To dr.GetUpperBound(0)
 
-                strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ") and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr='" & filter(dr(i).Item("fkrfnbr")) & "'))"
+                strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?) and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr=?))", zhangdanid, ids(dddesc1), dr(i).Item("fkrfnbr"))
                 
                 strRetCode = excuterecordset(strSql)
                 If strRetCode <> "OK" Then
@@ -1141,8 +1199,8 @@ errhandler:
                 Next
                 If Len(dybddy) > 0 Then
                     dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                    strRetCode = print_danju(filter("叫起单"), username, filter(zhangdanid), filter(dybddy), _
-                                          "", filter(dr(i).Item("fkprnbr")), filter(dr(i).Item("fkrfnbr")), filter(dr(i).Item("fkname")))
+                    strRetCode = print_danju("叫起单", username, zhangdanid, dybddy, _
+                                          "", dr(i).Item("fkprnbr"), dr(i).Item("fkrfnbr"), dr(i).Item("fkname"))
                     If strRetCode <> "OK" Then
                         jiaoqi = strRetCode
                         Exit Function
@@ -1152,7 +1210,7 @@ errhandler:
         End If
 
         If jcccbda = "是" Then
-            strSql = "select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & "))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))))"
+            strSql = params("select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and derfnbr in (?))) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))))", zhangdanid, ids(dddesc1), taiid)
 
 
             strRetCode = excuterecordset(strSql)
@@ -1163,7 +1221,7 @@ errhandler:
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
 
-                strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and derfnbr in (" & dddesc1 & ") and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr in(select ckfknbr from brinotia_ckrelation where ckccbnbr='" & filter(dr(i).Item("ccbrfnbr")) & "')))"
+                strSql = params("select derfnbr from brinotia_detail where deudnbr=? and derfnbr in (?) and despnbr in (select sprfnbr from brinotia_sp where spusnbr in (select sfusnbr from brinotia_sfrelation where sffknbr in(select ckfknbr from brinotia_ckrelation where ckccbnbr=?)))", zhangdanid, ids(dddesc1), dr(i).Item("ccbrfnbr"))
                 
                 strRetCode = excuterecordset(strSql)
                 If strRetCode <> "OK" Then
@@ -1177,8 +1235,8 @@ errhandler:
                 Next
                 If Len(dybddy) > 0 Then
                     dybddy = Mid(dybddy, 1, Len(dybddy) - 1)
-                    strRetCode = print_danju(filter("叫起单"), username, filter(zhangdanid), filter(dybddy), _
-                                           "", filter(dr(i).Item("ccbprnbr")), filter(dr(i).Item("ccbrfnbr")), filter(dr(i).Item("ccbname")))
+                    strRetCode = print_danju("叫起单", username, zhangdanid, dybddy, _
+                                           "", dr(i).Item("ccbprnbr"), dr(i).Item("ccbrfnbr"), dr(i).Item("ccbname"))
                     If strRetCode <> "OK" Then
                         jiaoqi = strRetCode
                         Exit Function
@@ -1201,7 +1259,7 @@ errhandler:
         Dim str, strtest, strRetCode As String
         str = ""
         For i = 1 To 15
-            strtest = "select * from brinotia_dingdan where udtwh='" & taiid & "' and udthtainum='" & udthtainum & i & "' and (udflag='进行中' or udflag='存单')"
+            strtest = params("select * from brinotia_dingdan where udtwh=? and udthtainum=? and (udflag='进行中' or udflag='存单')", taiid, udthtainum & i)
             strRetCode = excuterecordset(strtest)
             If strRetCode <> "OK" Then
                 pintai = strRetCode
@@ -1247,14 +1305,14 @@ errhandler:
         Dim strSql As String
         Dim strRetCode As String
 
-        strSql = "update brinotia_detail set deudnbr ='" & zhangdanid & "'  where deudnbr='" & htzhangdanid & "'"
+        strSql = params("update brinotia_detail set deudnbr =?  where deudnbr=?", zhangdanid, htzhangdanid)
         strRetCode = excute(strSql)
         If strRetCode <> "OK" Then
             ht = strRetCode
             Exit Function
         End If
 
-        strSql = "update brinotia_dingdan set udflag='合台',uddesc='合台单号：" & zhangdanid & "' where udrfnbr='" & htzhangdanid & "'"
+        strSql = params("update brinotia_dingdan set udflag='合台',uddesc=? where udrfnbr=?", "合台单号：" & zhangdanid, htzhangdanid)
         strRetCode = excute(strSql)
         If strRetCode <> "OK" Then
             ht = strRetCode
@@ -1278,7 +1336,7 @@ errhandler:
 
         End If
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & taiid & "')"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 ht = strRetCode
@@ -1289,7 +1347,7 @@ errhandler:
         End If
         '出厨打部分
         If jchuda = "是" Then
-            strSql = "select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "'  and deutnbr is null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))"
+            strSql = params("select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=?  and deutnbr is null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))", zhangdanid, taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 ht = strRetCode
@@ -1297,9 +1355,9 @@ errhandler:
             End If
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
-                strRetCode = print_danju(("合台通知"), username, filter(zhangdanid), filter(strimgd), _
+                strRetCode = print_danju(("合台通知"), username, zhangdanid, strimgd, _
                ("") _
-                                             , filter(dr(i).Item("fkprnbr")), filter(dr(i).Item("fkrfnbr")), filter(dr(i).Item("fkname")))
+                                             , dr(i).Item("fkprnbr"), dr(i).Item("fkrfnbr"), dr(i).Item("fkname"))
                 If strRetCode <> "OK" Then
                     ht = strRetCode
                     Exit Function
@@ -1309,7 +1367,7 @@ errhandler:
         '出出厨打部分
         If jcccbda = "是" Then
 
-            strSql = "select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and deutnbr is null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))))"
+            strSql = params("select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and deutnbr is null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))))", zhangdanid, taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 ht = strRetCode
@@ -1317,9 +1375,9 @@ errhandler:
             End If
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
-                strRetCode = print_danju(("合台通知"), username, filter(zhangdanid), filter(strimgd), _
+                strRetCode = print_danju(("合台通知"), username, zhangdanid, strimgd, _
                 ("") _
-                                             , filter(dr(i).Item("ccbprnbr")), filter(dr(i).Item("ccbrfnbr")), filter(dr(i).Item("ccbname")))
+                                             , dr(i).Item("ccbprnbr"), dr(i).Item("ccbrfnbr"), dr(i).Item("ccbname"))
                 If strRetCode <> "OK" Then
                     ht = strRetCode
                     Exit Function
@@ -1329,16 +1387,16 @@ errhandler:
 
         '本地打印部分
         If jcbddy = "是" Then
-            strRetCode = print_danju(("合台通知"), username, filter(zhangdanid), filter(strimgd), _
+            strRetCode = print_danju(("合台通知"), username, zhangdanid, strimgd, _
                ("") _
-                                         , filter(printer), ("本地合台通知单"), ("本地合台通知单"))
+                                         , printer, ("本地合台通知单"), ("本地合台通知单"))
             If strRetCode <> "OK" Then
                 ht = strRetCode
                 Exit Function
             End If
         End If
 
-        strSql = "select udrfnbr from brinotia_dingdan where udtwh='" & httaiid & "' and (udflag='进行中' or udflag='存单')"
+        strSql = params("select udrfnbr from brinotia_dingdan where udtwh=? and (udflag='进行中' or udflag='存单')", httaiid)
         strRetCode = excuterecordset(strSql)
         If strRetCode <> "OK" Then
             ht = strRetCode
@@ -1346,7 +1404,7 @@ errhandler:
         End If
         dr = getrecordset1(strSql)
         If dr.GetLength(0) < 1 Then
-            strSql = "update brinotia_th set thtaiweiflag='空台' where thrfnbr='" & httaiid & "'"
+            strSql = params("update brinotia_th set thtaiweiflag='空台' where thrfnbr=?", httaiid)
             strRetCode = excute(strSql)
             If strRetCode <> "OK" Then
                 ht = strRetCode
@@ -1373,13 +1431,13 @@ errhandler:
         jchuda = ""
         jcccbda = ""
         jcbddy = ""
-        strSql = "update brinotia_dingdan set udtwh='" & zttaiid & "',udthtainum='" & zttainame & "' where udrfnbr='" & zhangdanid & "'"
+        strSql = params("update brinotia_dingdan set udtwh=?,udthtainum=? where udrfnbr=?", zttaiid, zttainame, zhangdanid)
         strRetCode = excute(strSql)
         If strRetCode <> "OK" Then
             zt = strRetCode
             Exit Function
         End If
-        strSql = "update brinotia_th set thtaiweiflag='正用' where  thrfnbr='" & zttaiid & "'"
+        strSql = params("update brinotia_th set thtaiweiflag='正用' where  thrfnbr=?", zttaiid)
         strRetCode = excute(strSql)
         If strRetCode <> "OK" Then
             zt = strRetCode
@@ -1402,7 +1460,7 @@ errhandler:
 
         End If
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & zttaiid & "')"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", zttaiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 zt = strRetCode
@@ -1413,7 +1471,7 @@ errhandler:
         End If
         '出厨打部分
         If jchuda = "是" Then
-            strSql = "select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "'  and deutnbr is null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))"
+            strSql = params("select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=?  and deutnbr is null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))", zhangdanid, taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 zt = strRetCode
@@ -1421,9 +1479,9 @@ errhandler:
             End If
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
-                strRetCode = print_danju(filter("转台通知"), username, filter(zhangdanid), filter(strimgd), _
+                strRetCode = print_danju("转台通知", username, zhangdanid, strimgd, _
                 ("") _
-                                             , filter(dr(i).Item("fkprnbr")), filter(dr(i).Item("fkrfnbr")), filter(dr(i).Item("fkname")))
+                                             , dr(i).Item("fkprnbr"), dr(i).Item("fkrfnbr"), dr(i).Item("fkname"))
                 If strRetCode <> "OK" Then
                     zt = strRetCode
                     Exit Function
@@ -1432,7 +1490,7 @@ errhandler:
         End If
         '出出厨打部分
         If jcccbda = "是" Then
-            strSql = "select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and deutnbr is null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))))"
+            strSql = params("select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr in (select despnbr from brinotia_detail where deudnbr=? and deutnbr is null)) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))))", zhangdanid, taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 zt = strRetCode
@@ -1440,9 +1498,9 @@ errhandler:
             End If
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
-                strRetCode = print_danju(filter("转台通知"), username, filter(zhangdanid), filter(strimgd), _
+                strRetCode = print_danju("转台通知", username, zhangdanid, strimgd, _
                 ("") _
-                                             , filter(dr(i).Item("ccbprnbr")), filter(dr(i).Item("ccbrfnbr")), filter(dr(i).Item("ccbname")))
+                                             , dr(i).Item("ccbprnbr"), dr(i).Item("ccbrfnbr"), dr(i).Item("ccbname"))
                 If strRetCode <> "OK" Then
                     zt = strRetCode
                     Exit Function
@@ -1451,16 +1509,16 @@ errhandler:
         End If
         '本地打印部分
         If jcbddy = "是" Then
-            strRetCode = print_danju(filter("转台通知"), username, filter(zhangdanid), filter(strimgd), _
+            strRetCode = print_danju("转台通知", username, zhangdanid, strimgd, _
                ("") _
-                                         , filter(printer), ("本地转台通知单"), ("本地转台通知单"))
+                                         , printer, ("本地转台通知单"), ("本地转台通知单"))
             If strRetCode <> "OK" Then
                 zt = strRetCode
                 Exit Function
             End If
         End If
 
-        strSql = "select udrfnbr from brinotia_dingdan where udtwh='" & taiid & "' and (udflag='进行中' or udflag='存单')"
+        strSql = params("select udrfnbr from brinotia_dingdan where udtwh=? and (udflag='进行中' or udflag='存单')", taiid)
         strRetCode = excuterecordset(strSql)
         If strRetCode <> "OK" Then
             zt = strRetCode
@@ -1468,7 +1526,7 @@ errhandler:
         End If
         dr = getrecordset1(strSql)
         If dr.GetLength(0) < 1 Then
-            strSql = "update brinotia_th set thtaiweiflag='空台' where  thrfnbr='" & taiid & "'"
+            strSql = params("update brinotia_th set thtaiweiflag='空台' where  thrfnbr=?", taiid)
             strRetCode = excute(strSql)
             If strRetCode <> "OK" Then
                 zt = strRetCode
@@ -1495,7 +1553,7 @@ errhandler:
         jcccbda = ""
         jcbddy = ""
 
-        strSql = "select udrfnbr from brinotia_dingdan where udtwh='" & httaiid & "' and udthtainum='" & httainame & "' and (udflag='进行中' or udflag='存单')"
+        strSql = params("select udrfnbr from brinotia_dingdan where udtwh=? and udthtainum=? and (udflag='进行中' or udflag='存单')", httaiid, httainame)
         strRetCode = excuterecordset(strSql)
         If strRetCode <> "OK" Then
             dpzt = strRetCode
@@ -1505,7 +1563,7 @@ errhandler:
         If dr.GetLength(0) > 0 Then
             htzhangdanid = Trim(dr(0).Item("udrfnbr"))
         End If
-        strSql = "update brinotia_detail set deudnbr ='" & htzhangdanid & "'  where derfnbr='" & caipinid & "'"
+        strSql = params("update brinotia_detail set deudnbr =?  where derfnbr=?", htzhangdanid, caipinid)
         strRetCode = excute(strSql)
         If strRetCode <> "OK" Then
             dpzt = strRetCode
@@ -1530,7 +1588,7 @@ errhandler:
 
         End If
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & httaiid & "')"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", httaiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 dpzt = strRetCode
@@ -1541,7 +1599,7 @@ errhandler:
         End If
         '出厨打部分
         If jchuda = "是" Then
-            strSql = "select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr ='" & spid & "') and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))"
+            strSql = params("select fkrfnbr,fkname,fkprnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr =?) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))", spid, taiid)
 
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
@@ -1550,9 +1608,9 @@ errhandler:
             End If
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
-                strRetCode = print_danju(filter("转台通知"), username, filter(zhangdanid), filter(strimgd), _
+                strRetCode = print_danju("转台通知", username, zhangdanid, strimgd, _
                 ("") _
-                                             , filter(dr(i).Item("fkprnbr")), filter(dr(i).Item("fkrfnbr")), filter(dr(i).Item("fkname")))
+                                             , dr(i).Item("fkprnbr"), dr(i).Item("fkrfnbr"), dr(i).Item("fkname"))
                 If strRetCode <> "OK" Then
                     dpzt = strRetCode
                     Exit Function
@@ -1561,7 +1619,7 @@ errhandler:
         End If
         '出出厨打部分
         If jcccbda = "是" Then
-            strSql = "select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr ='" & spid & "') and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr ='" & taiid & "')))))"
+            strSql = params("select ccbrfnbr,ccbname,ccbprnbr,ccbprname from brinotia_ccb where ccbrfnbr in (select ckccbnbr from brinotia_ckrelation where ckfknbr in (select fkrfnbr from brinotia_fkf where fkrfnbr in(select sffknbr from brinotia_sfrelation where sfusnbr in (select distinct spusnbr from brinotia_sp where sprfnbr =?) and fkrfnbr in(select syffknbr from brinotia_syfrelation where syfsynbr in (select thsynbr from brinotia_th where thrfnbr =?)))))", spid, taiid)
             strRetCode = excute(strSql)
             If strRetCode <> "OK" Then
                 dpzt = strRetCode
@@ -1569,9 +1627,9 @@ errhandler:
             End If
             dr = getrecordset1(strSql)
             For i = 0 To dr.GetUpperBound(0)
-                strRetCode = print_danju(filter("转台通知"), username, filter(zhangdanid), filter(strimgd), _
+                strRetCode = print_danju("转台通知", username, zhangdanid, strimgd, _
                 ("") _
-                                             , filter(dr(i).Item("ccbprnbr")), filter(dr(i).Item("ccbrfnbr")), filter(dr(i).Item("ccbname")))
+                                             , dr(i).Item("ccbprnbr"), dr(i).Item("ccbrfnbr"), dr(i).Item("ccbname"))
                 If strRetCode <> "OK" Then
                     dpzt = strRetCode
                     Exit Function
@@ -1580,9 +1638,9 @@ errhandler:
         End If
         '本地打印部分
         If jcbddy = "是" Then
-            strRetCode = print_danju(filter("转台通知"), username, filter(zhangdanid), filter(strimgd), _
+            strRetCode = print_danju("转台通知", username, zhangdanid, strimgd, _
                ("") _
-                                         , filter(printer), ("本地单品转台通知单"), ("本地单品转台通知单"))
+                                         , printer, ("本地单品转台通知单"), ("本地单品转台通知单"))
             If strRetCode <> "OK" Then
                 dpzt = strRetCode
                 Exit Function
@@ -1606,7 +1664,7 @@ errhandler:
 
         '从基础数据管理系统定义的打印设备库中查看指定的语法单打印设备，要求该设备要注册为用户打印设备
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & taiid & "')"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", taiid)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 yujiedan = strRetCode
@@ -1616,16 +1674,16 @@ errhandler:
             printer = Trim(dr(0).Item(0))
 
         End If
-        strSql = "select syrfnbr,syname from brinotia_sy where syrfnbr=(select thsynbr from brinotia_th where thrfnbr='" & taiid & "')"
+        strSql = params("select syrfnbr,syname from brinotia_sy where syrfnbr=(select thsynbr from brinotia_th where thrfnbr=?)", taiid)
         strRetCode = excuterecordset(strSql)
         If strRetCode <> "OK" Then
             yujiedan = strRetCode
             Exit Function
         End If
         dr = getrecordset1(strSql)
-        strRetCode = print_danju(("预结单"), username, filter(udrfnbr), ("") _
+        strRetCode = print_danju(("预结单"), username, udrfnbr, ("") _
                                          , ("") _
-                                         , printer, filter(dr(0).Item("syrfnbr")), filter(dr(0).Item("syname")))
+                                         , printer, dr(0).Item("syrfnbr"), dr(0).Item("syname"))
         If strRetCode <> "OK" Then
             yujiedan = strRetCode
             Exit Function
@@ -1672,7 +1730,7 @@ errhandler:
             jcbddy = Trim(dr(0).Item("dfcbddy"))
         End If
         If printer = "anquyu" Then
-            strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=(select distinct udtwh from brinotia_dingdan where udrfnbr='" & udrfnbr & "'))"
+            strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=(select distinct udtwh from brinotia_dingdan where udrfnbr=?))", udrfnbr)
             strRetCode = excuterecordset(strSql)
             If strRetCode <> "OK" Then
                 dayincaidan = strRetCode
@@ -1693,7 +1751,7 @@ errhandler:
 
             If Len(strimgd) > 0 Then
                 strimgd = Mid(strimgd, 1, Len(strimgd) - 1)
-                strRetCode = print_danju(("菜单"), username, filter(udrfnbr), filter(strimgd) _
+                strRetCode = print_danju(("菜单"), username, udrfnbr, strimgd _
                               , ("") _
                                                                        , printer, ("") _
                                                                        , ("") _
@@ -1776,7 +1834,7 @@ errhandler:
 
         strSendTime = getsysdate()
 
-        strSql = "select udrfnbr,udtwh,udczflag from brinotia_dingdan where udthtainum= '" & tainame & "' and (udflag='进行中' or udflag='存单')"
+        strSql = params("select udrfnbr,udtwh,udczflag from brinotia_dingdan where udthtainum= ? and (udflag='进行中' or udflag='存单')", tainame)
         dr1 = getrecordset1(strSql)
         If dr1.GetLength(0) <= 0 Then
             Fun_rtn = "该台不存在或没有开台！"
@@ -1808,7 +1866,7 @@ errhandler:
         Next
 
         For i = 0 To dr.GetUpperBound(0)
-            strSql = "select derfnbr from brinotia_detail where deudnbr='" & zhangdanid & "' and dedcjnum='" & dr(i).Item("dedcjnum") & "'"
+            strSql = params("select derfnbr from brinotia_detail where deudnbr=? and dedcjnum=?", zhangdanid, dr(i).Item("dedcjnum"))
             dr1 = getrecordset1(strSql)
             If dr1.GetLength(0) < 1 Then
 
@@ -1821,33 +1879,33 @@ errhandler:
 
                 
                 If IsDBNull(dr(i).Item("dezsnbr")) Then
-                    strSql = "insert into brinotia_detail(derfnbr,deudnbr,despnbr,despname,dezuofa,dejiajia,demany,deprice,dejine,deunit,dezhjine,dezkl,deczyname,demany2,deunit2,deqcflag,decdflag,dechuda,dehcnum,dedcjnum)values('" & strrfnbr & _
-                    "','" & filter(zhangdanid) & "','" & filter(dr(i).Item("despnbr")) & _
-                    "','" & filter(dr(i).Item("despname")) & _
-                    "','" & filter(dr(i).Item("dezuofa")) & "'," & _
-                    dr(i).Item("dejiajia") & "," & _
-                    dr(i).Item("demany") & "," & _
-                    dr(i).Item("deprice") & "," & _
-                    dr(i).Item("dejine") & ",'" & filter(dr(i).Item("deunit")) & "'," & _
-                    dr(i).Item("dezhjine") & "," & _
-                    dr(i).Item("dezkl") & ",'" & filter(dr(i).Item("deczyname")) & "'," & _
-                    dr(i).Item("demany2") & ",'" & filter(dr(i).Item("deunit2")) & "','" & filter(dr(i).Item("deqcflag")) & _
-                    "','未存','" & filter(dr(i).Item("dechuda")) & "'," & hcnum & ",'" & filter(dr(i).Item("dedcjnum")) & "')"
+                    strSql = params("insert into brinotia_detail(derfnbr,deudnbr,despnbr,despname,dezuofa,dejiajia,demany,deprice,dejine,deunit,dezhjine,dezkl,deczyname,demany2,deunit2,deqcflag,decdflag,dechuda,dehcnum,dedcjnum)values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,'未存',?,?,?)", strrfnbr, _
+                    zhangdanid, dr(i).Item("despnbr"), _
+                    dr(i).Item("despname"), _
+                    dr(i).Item("dezuofa"), _
+                    dr(i).Item("dejiajia"), _
+                    dr(i).Item("demany"), _
+                    dr(i).Item("deprice"), _
+                    dr(i).Item("dejine"), dr(i).Item("deunit"), _
+                    dr(i).Item("dezhjine"), _
+                    dr(i).Item("dezkl"), dr(i).Item("deczyname"), _
+                    dr(i).Item("demany2"), dr(i).Item("deunit2"), dr(i).Item("deqcflag"), _
+                    dr(i).Item("dechuda"), hcnum, dr(i).Item("dedcjnum"))
                 Else
-                    strdesptbid = filter(dr(i).Item("dezsnbr"))
+                    strdesptbid = dr(i).Item("dezsnbr")
 
-                    strSql = "insert into brinotia_detail(derfnbr,deudnbr,despnbr,despname,dezuofa,dejiajia,demany,deprice,dejine,deunit,dezhjine,dezkl,deczyname,demany2,deunit2,deqcflag,decdflag,dechuda,dehcnum,dezsnbr,dedcjnum)values('" & strrfnbr & _
-                    "','" & filter(zhangdanid) & "','" & filter(dr(i).Item("despnbr")) & _
-                    "','" & filter(dr(i).Item("despname")) & _
-                    "','" & filter(dr(i).Item("dezuofa")) & "'," & _
-                    dr(i).Item("dejiajia") & "," & _
-                    dr(i).Item("demany") & "," & _
-                    dr(i).Item("deprice") & "," & _
-                    dr(i).Item("dejine") & ",'" & filter(dr(i).Item("deunit")) & "'," & _
-                    dr(i).Item("dezhjine") & "," & _
-                    dr(i).Item("dezkl") & ",'" & filter(dr(i).Item("deczyname")) & "'," & _
-                    dr(i).Item("demany2") & ",'" & filter(dr(i).Item("deunit2")) & "','" & filter(dr(i).Item("deqcflag")) & _
-                    "','未存','" & filter(dr(i).Item("dechuda")) & "'," & hcnum & ",'" & strdesptbid & "','" & filter(dr(i).Item("dedcjnum")) & "')"
+                    strSql = params("insert into brinotia_detail(derfnbr,deudnbr,despnbr,despname,dezuofa,dejiajia,demany,deprice,dejine,deunit,dezhjine,dezkl,deczyname,demany2,deunit2,deqcflag,decdflag,dechuda,dehcnum,dezsnbr,dedcjnum)values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,'未存',?,?,?,?)", strrfnbr, _
+                    zhangdanid, dr(i).Item("despnbr"), _
+                    dr(i).Item("despname"), _
+                    dr(i).Item("dezuofa"), _
+                    dr(i).Item("dejiajia"), _
+                    dr(i).Item("demany"), _
+                    dr(i).Item("deprice"), _
+                    dr(i).Item("dejine"), dr(i).Item("deunit"), _
+                    dr(i).Item("dezhjine"), _
+                    dr(i).Item("dezkl"), dr(i).Item("deczyname"), _
+                    dr(i).Item("demany2"), dr(i).Item("deunit2"), dr(i).Item("deqcflag"), _
+                    dr(i).Item("dechuda"), hcnum, strdesptbid, dr(i).Item("dedcjnum"))
                 End If
 
                 
@@ -1913,9 +1971,9 @@ errhandler:
             Next
             If Len(strDYSTR) > 0 Then
                 strDYSTR = Mid(strDYSTR, 1, Len(strDYSTR) - 1)
-                strtest = print_danju(("菜单"), username, filter(zhangdanid), filter(strDYSTR) _
+                strtest = print_danju(("菜单"), username, zhangdanid, strDYSTR _
                                , ("") _
-                                     , filter(prrfnbr), ("") _
+                                     , prrfnbr, ("") _
                                      , ("") _
                         )
                 If strtest <> "OK" Then
@@ -1950,7 +2008,7 @@ errhandler:
             If Len(strDYSTR) > 0 Then
 
                 strDYSTR = Mid(strDYSTR, 1, Len(strDYSTR) - 1)
-                strtest = print_danju(("点菜单"), username, filter(zhangdanid), filter(strDYSTR) _
+                strtest = print_danju(("点菜单"), username, zhangdanid, strDYSTR _
                                , ("") _
                                      , (prrfnbr), ("") _
                                      , ("") _
@@ -1980,8 +2038,8 @@ errhandler:
                 Next
                 If Len(strDYSTR) > 0 Then
                     strDYSTR = Mid(strDYSTR, 1, Len(strDYSTR) - 1)
-                    strtest = print_danju(filter("点菜单"), username, filter(zhangdanid), filter(strDYSTR), _
-                                          "", filter(dr(i).Item("fkprnbr")), filter(dr(i).Item("fkrfnbr")), filter(dr(i).Item("fkname")))
+                    strtest = print_danju("点菜单", username, zhangdanid, strDYSTR, _
+                                          "", dr(i).Item("fkprnbr"), dr(i).Item("fkrfnbr"), dr(i).Item("fkname"))
                     If strtest <> "OK" Then
                         fasong = strtest
                         Exit Function
@@ -2005,8 +2063,8 @@ errhandler:
                 Next
                 If Len(strDYSTR) > 0 Then
                     strDYSTR = Mid(strDYSTR, 1, Len(strDYSTR) - 1)
-                    strtest = print_danju(filter("点菜单"), username, filter(zhangdanid), filter(strDYSTR), _
-                                          "", filter(dr(i).Item("ccbprnbr")), filter(dr(i).Item("ccbrfnbr")), filter(dr(i).Item("ccbname")))
+                    strtest = print_danju("点菜单", username, zhangdanid, strDYSTR, _
+                                          "", dr(i).Item("ccbprnbr"), dr(i).Item("ccbrfnbr"), dr(i).Item("ccbname"))
                     If strtest <> "OK" Then
                         fasong = strtest
                         Exit Function

@@ -9,6 +9,8 @@ Public Class OrderJobsTests
         For Each held In {"IRR2", "IRR3", "IRR5"}
             Assert.Equal("true", Said("ishaveright", "userid", "IRU1", "rightid", held))
         Next
+        Run("insert into brinotia_udrrrelation(usnbr,rtnbr,rlnbr) values ('IRO''Neil','IRR2',null)")
+        Assert.Equal("true", Said("ishaveright", "userid", "IRO'Neil", "rightid", "IRR3"))
         Assert.Equal("false", Said("ishaveright", "userid", "IRU1", "rightid", "IRR1"))
     End Sub
 
@@ -18,11 +20,11 @@ Public Class OrderJobsTests
         Run("insert into brinotia_sp(sprfnbr,spname_cn,spunit,spprice) values ('DCS3','双人套餐','套',30)",
             "insert into brinotia_tcmx(tcrfnbr,tcspnbr,tcmxnbr,tcmany) values ('DCT1','DCS3','DCS1',2),('DCT2','DCS3','DCS2',1)")
         Assert.Equal("OK", Said("daincai", "zhangdanid", "DCU3", "spid", "DCS1", "spname", "宫保鸡丁", "spmany", "2", "spunit", "份", "userid", "U1", "username", "张三"))
-        Assert.Equal("OK", Said("daincai", "zhangdanid", "DCU3", "spid", "DCS3", "spname", "双人套餐", "spmany", "1", "spunit", "套", "userid", "U1", "username", "张三"))
+        Assert.Equal("OK", Said("daincai", "zhangdanid", "DCU3", "spid", "DCS3", "spname", "Chef's 套餐", "spmany", "1", "spunit", "套", "userid", "U1", "username", "O'Brien"))
         Dim dishes = Rows("select derfnbr,despnbr,despname,demany,deprice,dejine,deunit,deczyid,deczyname from brinotia_detail where deudnbr='DCU3' order by derfnbr").
             Select(Function(r) String.Join("|", r.Elements().Select(Function(e) If(Decimal.TryParse(e.Value, Nothing), CDec(e.Value).ToString("0.##"), e.Value))))
-        Assert.Equal({"DCU3001|DCS1|宫保鸡丁|2|12.5|25|份||", "DCU3002|DCS3|双人套餐|1|30|30|套||",
-                      "DCU3003|DCS1|宫保鸡丁|2|12.5|25|份|U1|张三", "DCU3004|DCS2|米饭|1|8|8|碗|U1|张三"}, dishes)
+        Assert.Equal({"DCU3001|DCS1|宫保鸡丁|2|12.5|25|份||", "DCU3002|DCS3|Chef's 套餐|1|30|30|套||",
+                      "DCU3003|DCS1|宫保鸡丁|2|12.5|25|份|U1|O'Brien", "DCU3004|DCS2|米饭|1|8|8|碗|U1|O'Brien"}, dishes)
     End Sub
 
     <Fact>
@@ -40,7 +42,7 @@ Public Class OrderJobsTests
         Assert.Equal("OK", Said("baocunzhangdan", "taiid", "BCTH", "zhangdanid", "BCUD", "udwaiter", "李四", "udnumber", "4", "uddesc", "靠窗", "prrfnbr", "", "username", "u"))
         Dim order = Rows("select udwaiter,udnumber,uddesc,udflag from brinotia_dingdan where udrfnbr='BCUD'").Single()
         Assert.Equal({"李四", "4", "靠窗", "存单"}, order.Elements().Select(Function(e) e.Value))
-        Assert.Contains("udflag='存单'", Said("baocunzhangdan", "taiid", "BCTH", "zhangdanid", "BCUD", "udwaiter", "李四", "udnumber", "", "uddesc", "", "prrfnbr", "", "username", "u"))
+        Assert.Contains("Incorrect integer value: '' for column `brinotia`.`brinotia_dingdan`.`udnumber`", Said("baocunzhangdan", "taiid", "BCTH", "zhangdanid", "BCUD", "udwaiter", "李四", "udnumber", "", "uddesc", "", "prrfnbr", "", "username", "u"))
     End Sub
 
     <Fact>
