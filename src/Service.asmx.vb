@@ -34,6 +34,7 @@ Public Class Service
         excuterecordset = "OK"
         Exit Function
 errhandler:
+        cn.Close()
         excuterecordset = Err.Description
     End Function
 
@@ -85,6 +86,7 @@ errhandler:
         getrecordset = ds
         Exit Function
 errhandler:
+        cn.Close()
         getrecordset = ds
     End Function
     <WebMethod()> _
@@ -178,6 +180,7 @@ errhandler:
         getrecordset_t = dt
         Exit Function
 errhandler:
+        cn.Close()
         getrecordset_t = dt
     End Function
 
