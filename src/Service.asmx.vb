@@ -119,21 +119,15 @@ errhandler:
     End Function
 
     Protected Function excute1(ByVal strsql As String) As String
-        Dim strTemp As String
-        strTemp = excute(strsql)
-        excute1 = strTemp
+        excute1 = excute(strsql)
     End Function
 
     Protected Function excuterecordset1(ByVal strsql As String) As String
-        Dim strTemp As String
-        strTemp = excuterecordset(strsql)
-        excuterecordset1 = strTemp
+        excuterecordset1 = excuterecordset(strsql)
     End Function
 
     Protected Function getrecordset1(ByVal strsql As String) As DataRow()
-        Dim dr() As DataRow
-        dr = getrecordset(strsql).Tables(0).Select
-        getrecordset1 = dr
+        getrecordset1 = getrecordset(strsql).Tables(0).Select
     End Function
 
     Protected Function getrecordset_t(ByVal strsql As String) As DataTable
