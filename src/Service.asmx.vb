@@ -1659,7 +1659,7 @@ errhandler:
         Dim strSql As String
         Dim strRetCode As String
 
-        '从基础数据管理系统定义的打印设备库中查看指定的语法单打印设备，要求该设备要注册为用户打印设备
+        '从基础数据管理系统定义的打印设备库中查看指定的预结单打印设备，要求该设备要注册为用户打印设备
         If printer = "anquyu" Then
             strSql = params("select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr=?)", taiid)
             strRetCode = excuterecordset(strSql)
@@ -1937,7 +1937,7 @@ errhandler:
             Exit Function
         End If
 
-        '整张点菜单时，指定的打印机为安全岳
+        '整张点菜单时，指定的打印机为按区域
         If prrfnbr = "anquyu" Then
             strSql = "select syprnbr from brinotia_sy where syrfnbr=(select distinct thsynbr from brinotia_th where thrfnbr='" & sytaiid & "')"
             strRetCode = excuterecordset(strSql)
